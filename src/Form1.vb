@@ -112,7 +112,7 @@ Public Class Form1
             Loop
 
             'Clear the old Verfiles
-            returned = Dir(BrandPath & "\" & BrandProdFamilyName & "\*.ver", FileAttribute.Normal)
+            returned = Dir(BrandPath & "\" & BrandProdFamilyName & "\*.Ver", FileAttribute.Normal)
             Do Until returned = ""
                 If Not Mid(returned, 1, 1) = "." Then
                     Kill(BrandPath & "\" & BrandProdFamilyName & "\" & returned)
