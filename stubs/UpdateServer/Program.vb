@@ -81,8 +81,9 @@ Public Module Program
                 Do Until String.IsNullOrEmpty(Reader.ReadLine())
                 Loop
                 Dim FilePath = Path.Combine(Folder, Target.Substring(Target.LastIndexOf("/"c) + 1))
-                Dim Body = If(File.Exists(FilePath), File.ReadAllBytes(FilePath), Encoding.ASCII.GetBytes("Not found"))
-                Dim Status = If(File.Exists(FilePath), "200 OK", "404 Not Found")
+                Dim Found = File.Exists(FilePath)
+                Dim Body = If(Found, File.ReadAllBytes(FilePath), Encoding.ASCII.GetBytes("Not found"))
+                Dim Status = If(Found, "200 OK", "404 Not Found")
                 Dim Head = Encoding.ASCII.GetBytes("HTTP/1.1 " & Status & vbCrLf & "Content-Length: " & Body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
                 Stream.Write(Head, 0, Head.Length)
                 Stream.Write(Body, 0, Body.Length)
