@@ -71,8 +71,8 @@ Public Class Form1
             Do Until returned = ""
                 If Not Mid(returned, 1, 1) = "." Then
                     Kill(BrandPath & "\" & BrandProdFamilyName & "\Updates\" & returned)
-                    returned = Dir()
                 End If
+                returned = Dir()
             Loop
 
             'Clear the old Txtfiles
@@ -80,8 +80,8 @@ Public Class Form1
             Do Until returned = ""
                 If Not Mid(returned, 1, 1) = "." Then
                     Kill(BrandPath & "\" & BrandProdFamilyName & "\Updates\" & returned)
-                    returned = Dir()
                 End If
+                returned = Dir()
             Loop
 
             'Clear the old Datfiles
@@ -89,8 +89,8 @@ Public Class Form1
             Do Until returned = ""
                 If Not Mid(returned, 1, 1) = "." Then
                     Kill(BrandPath & "\" & BrandProdFamilyName & "\Updates\" & returned)
-                    returned = Dir()
                 End If
+                returned = Dir()
             Loop
 
             'Clear the old Exefiles
@@ -98,8 +98,8 @@ Public Class Form1
             Do Until returned = ""
                 If Not Mid(returned, 1, 1) = "." Then
                     Kill(BrandPath & "\" & BrandProdFamilyName & "\" & returned)
-                    returned = Dir()
                 End If
+                returned = Dir()
             Loop
 
             'Clear the old Txtfiles
@@ -107,8 +107,8 @@ Public Class Form1
             Do Until returned = ""
                 If Not Mid(returned, 1, 1) = "." Then
                     Kill(BrandPath & "\" & BrandProdFamilyName & "\" & returned)
-                    returned = Dir()
                 End If
+                returned = Dir()
             Loop
 
             'Clear the old Verfiles
@@ -116,8 +116,8 @@ Public Class Form1
             Do Until returned = ""
                 If Not Mid(returned, 1, 1) = "." Then
                     Kill(BrandPath & "\" & BrandProdFamilyName & "\" & returned)
-                    returned = Dir()
                 End If
+                returned = Dir()
             Loop
 
             My.Computer.FileSystem.WriteAllText(BrandPath & "\" & BrandProdFamilyName & "\" & "ProdVer_" & Version & ".Ver", Version, False)
