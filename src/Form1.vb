@@ -564,13 +564,13 @@ Public Class Form1
             workingByte1 = WorkingArray(counter)
             workingByte2 = WorkingArray(counter + 1)
             KeyByte1 = Key(counter)
-            KeyByte2 = Key((counter + 1))
-            NB1XORKB2 = CByte(((workingByte1 And KeyByte2) + (workingByte2 And (255 - KeyByte2))))
-            NB2XORKB2 = CByte(((workingByte2 And KeyByte2) + (workingByte1 And (255 - KeyByte2))))
-            NB1DONE = CByte(((NB1XORKB2 And KeyByte1) + (NB2XORKB2 And (255 - KeyByte1))))
-            NB2DONE = CByte(((NB2XORKB2 And KeyByte1) + (NB1XORKB2 And (255 - KeyByte1))))
+            KeyByte2 = Key(counter + 1)
+            NB1XORKB2 = CByte((workingByte1 And KeyByte2) + (workingByte2 And (255 - KeyByte2)))
+            NB2XORKB2 = CByte((workingByte2 And KeyByte2) + (workingByte1 And (255 - KeyByte2)))
+            NB1DONE = CByte((NB1XORKB2 And KeyByte1) + (NB2XORKB2 And (255 - KeyByte1)))
+            NB2DONE = CByte((NB2XORKB2 And KeyByte1) + (NB1XORKB2 And (255 - KeyByte1)))
             WorkingArray(counter) = NB1DONE
-            WorkingArray((counter + 1)) = NB2DONE
+            WorkingArray(counter + 1) = NB2DONE
         Next counter
     End Sub
 
