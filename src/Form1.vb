@@ -283,7 +283,7 @@ Public Class Form1
             For index = 1 To i
                 Try
                     FileCopy(ProgramPath & "\Programs\Updates\" & filename(index), BrandPath & "\" & BrandProdFamilyName & "\Updates\" & filename(index))
-                Catch fdk As Exception ' Adds a Try/Catch block
+                Catch Ex As Exception ' Adds a Try/Catch block
                 End Try
             Next
 
@@ -335,7 +335,7 @@ Public Class Form1
                             Kill(FilePath & "\" & BrandProdFamilyName & "\Updates\" & returned3)
                             returned3 = Dir(FilePath & "\" & BrandProdFamilyName & "\Updates\*.txt", FileAttribute.Normal)
                         Loop
-                    Catch ext As Exception ' Adds a Try/Catch block
+                    Catch Ex As Exception ' Adds a Try/Catch block
                     End Try
 
                     Try
@@ -345,7 +345,7 @@ Public Class Form1
                             Kill(FilePath & "\" & BrandProdFamilyName & "\Updates\" & returned3)
                             returned3 = Dir(FilePath & "\" & BrandProdFamilyName & "\Updates\*.dat", FileAttribute.Normal)
                         Loop
-                    Catch ex1 As Exception ' Adds a Try/Catch block
+                    Catch Ex As Exception ' Adds a Try/Catch block
                     End Try
 
                     Try
@@ -355,14 +355,14 @@ Public Class Form1
                             Kill(FilePath & "\" & BrandProdFamilyName & "\Updates\" & returned3)
                             returned3 = Dir(FilePath & "\" & BrandProdFamilyName & "\Updates\*.con", FileAttribute.Normal)
                         Loop
-                    Catch extr As Exception ' Adds a Try/Catch block
+                    Catch Ex As Exception ' Adds a Try/Catch block
                     End Try
 
                     Try
                         'Check to see if there is anything in the folder and remove the folder if there is not
                         returned3 = Dir(FilePath & "\" & BrandProdFamilyName & "\Updates\*.*", FileAttribute.Directory)
                         If returned3 = "" Then RmDir(FilePath & "\" & BrandProdFamilyName & "\" & returned2)
-                    Catch ex2 As Exception ' Adds a Try/Catch block
+                    Catch Ex As Exception ' Adds a Try/Catch block
                     End Try
 
                 End If
@@ -375,7 +375,7 @@ Public Class Form1
                         Kill(FilePath & "\" & BrandProdFamilyName & "\" & returned2)
                         returned2 = Dir(FilePath & "\" & BrandProdFamilyName & "\*.exe", FileAttribute.Normal)
                     Loop
-                Catch extra As Exception ' Adds a Try/Catch block
+                Catch Ex As Exception ' Adds a Try/Catch block
                 End Try
 
                 Try
@@ -385,7 +385,7 @@ Public Class Form1
                         Kill(FilePath & "\" & BrandProdFamilyName & "\" & returned2)
                         returned2 = Dir(FilePath & "\" & BrandProdFamilyName & "\*.txt", FileAttribute.Normal)
                     Loop
-                Catch e2 As Exception ' Adds a Try/Catch block
+                Catch Ex As Exception ' Adds a Try/Catch block
                 End Try
 
                 Try
@@ -395,7 +395,7 @@ Public Class Form1
                         Kill(FilePath & "\" & BrandProdFamilyName & "\" & returned2)
                         returned2 = Dir(FilePath & "\" & BrandProdFamilyName & "\*.con", FileAttribute.Normal)
                     Loop
-                Catch e1 As Exception ' Adds a Try/Catch block
+                Catch Ex As Exception ' Adds a Try/Catch block
                 End Try
 
                 Try
@@ -403,7 +403,7 @@ Public Class Form1
                     If returned2 = "" Then
                         RmDir(FilePath & "\" & returned)
                     End If
-                Catch ext1 As Exception ' Adds a Try/Catch block
+                Catch Ex As Exception ' Adds a Try/Catch block
                 End Try
 
             End If
@@ -413,7 +413,7 @@ Public Class Form1
                 If returned = "" Then
                     RmDir(FilePath)
                 End If
-            Catch ext2 As Exception ' Adds a Try/Catch block
+            Catch Ex As Exception ' Adds a Try/Catch block
             End Try
         End If
 
