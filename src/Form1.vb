@@ -264,7 +264,7 @@ Public Class Form1
             For index = 1 To i
                 Try
                     FileCopy(ProgramPath & "\Programs\" & filename(index), BrandPath & "\" & BrandProdFamilyName & "\" & filename(index))
-                Catch Ex As Exception ' Adds a Try/Catch block
+                Catch Ex As Exception
 
                 End Try
             Next
@@ -283,7 +283,7 @@ Public Class Form1
             For index = 1 To i
                 Try
                     FileCopy(ProgramPath & "\Programs\Updates\" & filename(index), BrandPath & "\" & BrandProdFamilyName & "\Updates\" & filename(index))
-                Catch Ex As Exception ' Adds a Try/Catch block
+                Catch Ex As Exception
                 End Try
             Next
 
@@ -325,7 +325,7 @@ Public Class Form1
                             Kill(FilePath & "\" & BrandProdFamilyName & "\Updates\" & returned3)
                             returned3 = Dir(FilePath & "\" & BrandProdFamilyName & "\Updates\*.enc", FileAttribute.Normal)
                         Loop
-                    Catch Ex As Exception ' Adds a Try/Catch block
+                    Catch Ex As Exception
                     End Try
 
                     Try
@@ -335,7 +335,7 @@ Public Class Form1
                             Kill(FilePath & "\" & BrandProdFamilyName & "\Updates\" & returned3)
                             returned3 = Dir(FilePath & "\" & BrandProdFamilyName & "\Updates\*.txt", FileAttribute.Normal)
                         Loop
-                    Catch Ex As Exception ' Adds a Try/Catch block
+                    Catch Ex As Exception
                     End Try
 
                     Try
@@ -345,7 +345,7 @@ Public Class Form1
                             Kill(FilePath & "\" & BrandProdFamilyName & "\Updates\" & returned3)
                             returned3 = Dir(FilePath & "\" & BrandProdFamilyName & "\Updates\*.dat", FileAttribute.Normal)
                         Loop
-                    Catch Ex As Exception ' Adds a Try/Catch block
+                    Catch Ex As Exception
                     End Try
 
                     Try
@@ -355,14 +355,14 @@ Public Class Form1
                             Kill(FilePath & "\" & BrandProdFamilyName & "\Updates\" & returned3)
                             returned3 = Dir(FilePath & "\" & BrandProdFamilyName & "\Updates\*.con", FileAttribute.Normal)
                         Loop
-                    Catch Ex As Exception ' Adds a Try/Catch block
+                    Catch Ex As Exception
                     End Try
 
                     Try
                         'Check to see if there is anything in the folder and remove the folder if there is not
                         returned3 = Dir(FilePath & "\" & BrandProdFamilyName & "\Updates\*.*", FileAttribute.Directory)
                         If returned3 = "" Then RmDir(FilePath & "\" & BrandProdFamilyName & "\" & returned2)
-                    Catch Ex As Exception ' Adds a Try/Catch block
+                    Catch Ex As Exception
                     End Try
 
                 End If
@@ -375,7 +375,7 @@ Public Class Form1
                         Kill(FilePath & "\" & BrandProdFamilyName & "\" & returned2)
                         returned2 = Dir(FilePath & "\" & BrandProdFamilyName & "\*.exe", FileAttribute.Normal)
                     Loop
-                Catch Ex As Exception ' Adds a Try/Catch block
+                Catch Ex As Exception
                 End Try
 
                 Try
@@ -385,7 +385,7 @@ Public Class Form1
                         Kill(FilePath & "\" & BrandProdFamilyName & "\" & returned2)
                         returned2 = Dir(FilePath & "\" & BrandProdFamilyName & "\*.txt", FileAttribute.Normal)
                     Loop
-                Catch Ex As Exception ' Adds a Try/Catch block
+                Catch Ex As Exception
                 End Try
 
                 Try
@@ -395,7 +395,7 @@ Public Class Form1
                         Kill(FilePath & "\" & BrandProdFamilyName & "\" & returned2)
                         returned2 = Dir(FilePath & "\" & BrandProdFamilyName & "\*.con", FileAttribute.Normal)
                     Loop
-                Catch Ex As Exception ' Adds a Try/Catch block
+                Catch Ex As Exception
                 End Try
 
                 Try
@@ -403,7 +403,7 @@ Public Class Form1
                     If returned2 = "" Then
                         RmDir(FilePath & "\" & returned)
                     End If
-                Catch Ex As Exception ' Adds a Try/Catch block
+                Catch Ex As Exception
                 End Try
 
             End If
@@ -413,7 +413,7 @@ Public Class Form1
                 If returned = "" Then
                     RmDir(FilePath)
                 End If
-            Catch Ex As Exception ' Adds a Try/Catch block
+            Catch Ex As Exception
             End Try
         End If
 
